@@ -174,7 +174,7 @@ Public Class frmClient
     End Sub
 
     Private Sub btnWeb_Click(sender As Object, e As EventArgs) Handles btnWeb.Click
-        Dim url As String = "https://lanrelin.example"
+        Dim url As String = ServerSettings.WebSite
         AbrirURL(url)
     End Sub
 
@@ -263,7 +263,7 @@ Public Class frmClient
     Private Async Function CheckForUpdatesAsync() As Task
         Try
             Using https As New Net.Http.HttpClient()
-                Dim resp = Await https.GetAsync("https://desk.lanrelin.example/version_api.php?action=latest")
+                Dim resp = Await https.GetAsync(ServerSettings.DeskServer & "/version_api.php?action=latest")
                 If resp.IsSuccessStatusCode Then
                     Dim jsonStr = Await resp.Content.ReadAsStringAsync()
                     Dim json = JObject.Parse(jsonStr)
@@ -287,7 +287,7 @@ Public Class frmClient
 
     'Descarga de la Actualización
     Private Async Function DownloadAndInstallAsync(latest As Integer) As Task
-        Dim url = $"https://lanrelin.example/descargas/setup_evlano{latest}.exe"
+        Dim url = $"{ServerSettings.WebSite}/descargas/setup_evlano{latest}.exe"
         Dim tempPath = Path.Combine(Path.GetTempPath(), $"setup_lanrelin{latest}.exe")
 
         Using client As New Net.Http.HttpClient()

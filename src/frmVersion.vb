@@ -21,7 +21,7 @@ Public Class frmVersion
             values.Add("mejora", mejora)
             Dim content As New FormUrlEncodedContent(values)
 
-            Dim response As HttpResponseMessage = Await client.PostAsync("https://desk.example/version_api.php", content)
+            Dim response As HttpResponseMessage = Await client.PostAsync(ServerSettings.DeskServer & "/version_api.php", content)
             Dim responseString As String = Await response.Content.ReadAsStringAsync()
             Dim json As JObject = JObject.Parse(responseString)
 
