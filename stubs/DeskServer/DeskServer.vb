@@ -146,7 +146,7 @@ Module DeskServer
             Loop
             Await socket.CloseOutputAsync(WebSocketCloseStatus.NormalClosure, "", CancellationToken.None)
         Catch ex As Exception When TypeOf ex Is WebSocketException OrElse TypeOf ex Is JsonException
-            Console.Error.WriteLine($"relay {guid}: {ex.Message}")
+            ' The peer went away, or sent what is not JSON: its connection ends.
         Finally
             peers.TryRemove(New KeyValuePair(Of String, Peer)(guid, self))
             socket.Dispose()
