@@ -22,6 +22,7 @@ Public Module Signal
     Private ws As ClientWebSocket
     Private receiveCts As CancellationTokenSource
     Private uiContext As SynchronizationContext
+    ' The screen loop sends from a worker thread while the form sends events: one send at a time.
     Private ReadOnly sendLock As New Object()
 
     ''' <summary>
@@ -31,14 +32,15 @@ Public Module Signal
     Public Async Function ConnectAsync(myGuid As Guid) As Task
         CloseWebSocket()
         uiContext = SynchronizationContext.Current
-        ws = New ClientWebSocket()
-        receiveCts = New CancellationTokenSource()
+        Dim socket As New ClientWebSocket()
+        Dim cancel As New CancellationTokenSource()
+        ws = socket
+        receiveCts = cancel
         ' http:// becomes ws:// and https:// becomes wss://.
         Dim relayUrl = "ws" & ServerSettings.DeskServer.Substring(4) & "/relay?guid=" & myGuid.ToString()
-        Await ws.ConnectAsync(New Uri(relayUrl), receiveCts.Token)
-        Dim socket = ws
-        Dim token = receiveCts.Token
-        Dim receiving = Task.Run(Function() ReceiveLoop(socket, token))
+        Await socket.ConnectAsync(New Uri(relayUrl), cancel.Token)
+        ' Receives in the background until the connection closes.
+        Dim receiving = Task.Run(Function() ReceiveLoop(socket, cancel.Token))
     End Function
 
     Public Sub SendJson(obj As Object)

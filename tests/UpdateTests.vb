@@ -10,14 +10,14 @@ Public Class UpdateTests
     End Sub
 
     Private Sub Register(version As Integer)
-        Using client As New HttpClient()
-            Dim form As New FormUrlEncodedContent(New Dictionary(Of String, String) From {{"action", "register"}, {"version", version.ToString()}, {"mejora", "Pantalla más rápida"}})
-            client.PostAsync(server.Url & "/version_api.php", form).Result.EnsureSuccessStatusCode()
-        End Using
+        Dim form = VersionTests.OpenVersionForm(version, " Pantalla más rápida ")
+        Post(AddressOf form.btnRegistrar.PerformClick)
+        Assert.Equal("OK", Answer())
+        WaitFor(Function() form.IsDisposed, "the version form to close")
     End Sub
 
     <Fact>
-    Public Sub OffersOnlyANewerVersionAndDownloadsIt()
+    Public Sub OffersOnlyANewerRegisteredVersionAndDownloadsIt()
         Register(1002)
         Dim form = Open(Of frmClient)()
         Thread.Sleep(1000)
@@ -39,13 +39,7 @@ End Class
 Public Class VersionTests
     Implements IClassFixture(Of DeskServer)
 
-    Private Function Latest() As JObject
-        Using client As New HttpClient()
-            Return JObject.Parse(client.GetStringAsync(ServerSettings.DeskServer & "/version_api.php?action=latest").Result)
-        End Using
-    End Function
-
-    Private Function OpenVersionForm(version As Integer, mejora As String) As frmVersion
+    Public Shared Function OpenVersionForm(version As Integer, mejora As String) As frmVersion
         Return Run(Function()
                        Dim form As New frmVersion()
                        form.Show()
@@ -56,18 +50,15 @@ Public Class VersionTests
     End Function
 
     <Fact>
-    Public Sub RegistersADescribedVersion()
+    Public Sub RefusesABlankDescription()
         Dim form = OpenVersionForm(7, "   ")
         Post(AddressOf form.btnRegistrar.PerformClick)
         Assert.Equal("Atención", Answer())
-        Assert.False(Latest().Value(Of Boolean)("ok"))
-
-        Run(Sub() form.txtMejora.Text = " Clipboard de imágenes ")
-        Post(AddressOf form.btnRegistrar.PerformClick)
-        Assert.Equal("OK", Answer())
-        WaitFor(Function() form.IsDisposed)
-        Dim json = Latest()
-        Assert.Equal({"7", "Clipboard de imágenes"}, {json.Value(Of String)("version"), json.Value(Of String)("mejora")})
+        Using client As New HttpClient()
+            Dim latest = JObject.Parse(client.GetStringAsync(ServerSettings.DeskServer & "/version_api.php?action=latest").Result)
+            Assert.False(latest.Value(Of Boolean)("ok"))
+        End Using
+        Run(AddressOf form.Close)
     End Sub
 
     <Fact>
