@@ -32,9 +32,10 @@ test)
     runner="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
     # The tests keep the client's code and the folder dialog's files in a home of their own.
     status=0
-    HOME=$(mktemp -d) mono "$runner" tests/bin/Debug/net48/evlano.Tests.dll -parallel none -noshadow | tee /tmp/evlano-tests.log || status=$?
-    sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\).*/tests: \1 run, \3 failed/p' /tmp/evlano-tests.log |
-        awk '{ print "tests: " ($2 - $4) " passed, " $4 " failed" }'
+    log=$(mktemp)
+    HOME=$(mktemp -d) mono "$runner" tests/bin/Debug/net48/evlano.Tests.dll -parallel none -noshadow | tee "$log" || status=$?
+    sed -n 's/.*Total: \([0-9]*\), Errors: [0-9]*, Failed: \([0-9]*\).*/\1 \2/p' "$log" |
+        awk '{ print "tests: " ($1 - $2) " passed, " $2 " failed" }'
     exit $status
     ;;
 start)
