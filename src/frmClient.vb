@@ -126,8 +126,7 @@ Public Class frmClient
 
         ElseIf dataObj.GetDataPresent(DataFormats.Bitmap) Then
             ' Enviar imagen
-            Dim img As Image = Clipboard.GetImage()
-            Using ms As New MemoryStream()
+            Using img As Image = Clipboard.GetImage(), ms As New MemoryStream()
                 img.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
                 Dim b64 = Convert.ToBase64String(ms.ToArray())
                 Signal.SendJson(New With {
@@ -144,19 +143,27 @@ Public Class frmClient
             Dim filePaths() As String = CType(dataObj.GetData(DataFormats.FileDrop), String())
             Dim fileList As New List(Of Object)
             For Each path In filePaths
-                Dim bytes = File.ReadAllBytes(path)
+                Dim bytes As Byte()
+                Try
+                    bytes = File.ReadAllBytes(path)
+                Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
+                    ' Una carpeta o un archivo que no se puede leer queda fuera
+                    Continue For
+                End Try
                 fileList.Add(New With {
                     .fileName = System.IO.Path.GetFileName(path),
                     .content = Convert.ToBase64String(bytes)
                 })
             Next
-            Signal.SendJson(New With {
-                .type = "clipboard_data",
-                .toGuid = supporterGuid,
-                .fromGuid = myGuid,
-                .format = "files",
-                .data = fileList
-            })
+            If fileList.Count > 0 Then
+                Signal.SendJson(New With {
+                    .type = "clipboard_data",
+                    .toGuid = supporterGuid,
+                    .fromGuid = myGuid,
+                    .format = "files",
+                    .data = fileList
+                })
+            End If
         End If
     End Sub
 
@@ -195,12 +202,17 @@ Public Class frmClient
 
     Private Sub btnDesconectar_Click(sender As Object, e As EventArgs) Handles btnDesconectar.Click
         Desconectar()
+        'Desconectar cierra el WebSocket: lo abrimos de nuevo para recibir otras solicitudes
+        Call Signal.ConnectAsync(myGuid)
     End Sub
 
     Public Sub Desconectar()
+        Dim wasConnected As Boolean = Not String.IsNullOrEmpty(supporterGuid)
         'Frenamos la Transmision de Capturas
         isTransmitting = False
         cts.Cancel()
+        'Un token nuevo para la próxima sesión
+        cts = New Threading.CancellationTokenSource()
 
         'Enviamos al server el comando
         If Not String.IsNullOrEmpty(supporterGuid) Then
@@ -218,8 +230,8 @@ Public Class frmClient
         btnCopiar.Visible = True
         btnWhatsapp.Visible = True
         btnWeb.Visible = True
-        'Damos un aviso
-        MessageBox.Show("Desconectado del soporte técnico.", "Desconexión", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        'Damos un aviso si había una sesión
+        If wasConnected Then MessageBox.Show("Desconectado del soporte técnico.", "Desconexión", MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub
 
 
@@ -241,6 +253,7 @@ Public Class frmClient
                             "Desconexión",
                             MessageBoxButtons.OK,
                             MessageBoxIcon.Information)
+            Call Signal.ConnectAsync(myGuid)
         End If
     End Sub
 
@@ -282,6 +295,7 @@ Public Class frmClient
                 End If
             End Using
         Catch ex As Exception
+            MessageBox.Show("No se pudo buscar o instalar la actualización.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Function
 

@@ -21,18 +21,23 @@ Public Class frmVersion
             values.Add("mejora", mejora)
             Dim content As New FormUrlEncodedContent(values)
 
-            Dim response As HttpResponseMessage = Await client.PostAsync(ServerSettings.DeskServer & "/version_api.php", content)
-            Dim responseString As String = Await response.Content.ReadAsStringAsync()
-            Dim json As JObject = JObject.Parse(responseString)
+            Try
+                Dim response As HttpResponseMessage = Await client.PostAsync(ServerSettings.DeskServer & "/version_api.php", content)
+                Dim responseString As String = Await response.Content.ReadAsStringAsync()
+                Dim json As JObject = JObject.Parse(responseString)
 
-            ' Success depends only on the "ok" field in the body, not the HTTP status.
-            If json.Value(Of Boolean)("ok") Then
-                MessageBox.Show("Versión registrada correctamente.", "OK", MessageBoxButtons.OK, MessageBoxIcon.Information)
-                ' The form closes only on success, so entries stay for a retry.
-                Me.Close()
-            Else
-                MessageBox.Show("Error: " & json.Value(Of String)("message"), "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
-            End If
+                ' Success depends only on the "ok" field in the body, not the HTTP status.
+                If json.Value(Of Boolean)("ok") Then
+                    MessageBox.Show("Versión registrada correctamente.", "OK", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    ' The form closes only on success, so entries stay for a retry.
+                    Me.Close()
+                Else
+                    MessageBox.Show("Error: " & json.Value(Of String)("message"), "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                End If
+            Catch ex As Exception
+                ' No answer, or one that is not JSON, such as an error page.
+                MessageBox.Show("No se pudo registrar la versión: " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            End Try
         End Using
     End Sub
 

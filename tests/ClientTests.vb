@@ -3,10 +3,11 @@ Public Class ClientTests
 
     Private ReadOnly code As String = ClienteID.GetClientGUID().ToString()
 
-    ''' <summary>Closing always disconnects, which the client confirms with a message box.</summary>
-    Public Shared Sub CloseClient(form As frmClient)
+    ''' <summary>Closes the client, which confirms with a message box when a session was open.</summary>
+    Public Shared Sub CloseClient(form As frmClient, Optional inSession As Boolean = False)
         Post(AddressOf form.Close)
-        Assert.Equal("Desconexión", Answer())
+        If inSession Then Assert.Equal("Desconexión", Answer())
+        WaitFor(Function() Not form.Visible, "the client to close")
     End Sub
 
     Private Function Accept(form As frmClient) As Peer
@@ -74,7 +75,15 @@ Public Class ClientTests
         End Using
         support.Send(New With {.type = "ack_frame", .fromGuid = support.Id, .toGuid = code})
         support.Expect("screen_frame")
-        CloseClient(form)
+
+        ' After the user disconnects, a later session gets the screen again.
+        Post(AddressOf form.btnDesconectar.PerformClick)
+        Assert.Equal("Desconexión", Answer())
+        support.Expect("disconnect")
+        WaitFor(AddressOf Connected, "the relay again")
+        support = Accept(form)
+        support.Expect("screen_frame")
+        CloseClient(form, True)
         Assert.NotNull(support.Expect("disconnect"))
     End Sub
 
@@ -89,6 +98,7 @@ Public Class ClientTests
         Assert.NotNull(support.Expect("disconnect"))
         Assert.True(Run(Function() Not form.btnDesconectar.Visible AndAlso form.btnCopiar.Visible AndAlso form.btnWeb.Visible))
         Assert.Null(support.Receive(1500))
+        WaitFor(AddressOf Connected, "the relay again")
         CloseClient(form)
     End Sub
 
@@ -99,7 +109,7 @@ Public Class ClientTests
         Dim note = Path.Combine(Path.GetTempPath(), "nota.txt")
         File.WriteAllText(note, "hola")
         Run(Sub()
-                Clipboard.SetData(DataFormats.FileDrop, New String() {note})
+                Clipboard.SetData(DataFormats.FileDrop, New String() {Path.GetTempPath(), note})
                 ClipboardMonitor.RaiseClipboardChanged()
             End Sub)
         Dim sent = support.Expect("clipboard_data")
@@ -109,7 +119,7 @@ Public Class ClientTests
 
         support.Send(New With {.type = "clipboard_data", .fromGuid = support.Id, .toGuid = code, .format = "text", .data = "desde soporte"})
         WaitFor(Function() Clipboard.GetText() = "desde soporte")
-        CloseClient(form)
+        CloseClient(form, True)
     End Sub
 
     <DllImport("libc", EntryPoint:="open")> Private Shared Function OpenFile(path As String, flags As Integer, mode As Integer) As Integer

@@ -12,7 +12,6 @@ Public Class StartTests
         main.Start()
         WaitFor(Function() frmClient.Instance IsNot before AndAlso frmClient.Instance.Visible, "the client window")
         frmClient.Instance.BeginInvoke(New Action(AddressOf frmClient.Instance.Close))
-        Assert.Equal("Desconexión", Answer())
         Assert.True(main.Join(10000))
     End Sub
 

@@ -21,7 +21,8 @@ Public Class UpdateTests
         Register(1002)
         Dim form = Open(Of frmClient)()
         Thread.Sleep(1000)
-        ' The same version as the program's is not offered: the next box is the one for closing.
+        ' The same version as the program's is not offered.
+        Assert.False(Run(Function() Application.OpenForms.Cast(Of Form)().Any(Function(f) f.GetType().Name = "MessageBoxForm")))
         ClientTests.CloseClient(form)
 
         Register(1003)
@@ -74,6 +75,15 @@ Public Class VersionTests
                 Post(AddressOf form.btnRegistrar.PerformClick)
                 Dim context = refusing.GetContext()
                 Dim answer = Text.Encoding.UTF8.GetBytes("{""ok"":false,""message"":""Versión repetida""}")
+                context.Response.OutputStream.Write(answer, 0, answer.Length)
+                context.Response.Close()
+                Assert.Equal("Error", Ui.Answer())
+                Assert.True(Run(Function() form.Visible))
+                ' An error page that is not JSON.
+                Post(AddressOf form.btnRegistrar.PerformClick)
+                context = refusing.GetContext()
+                context.Response.StatusCode = 500
+                answer = Text.Encoding.UTF8.GetBytes("<html>Error</html>")
                 context.Response.OutputStream.Write(answer, 0, answer.Length)
                 context.Response.Close()
                 Assert.Equal("Error", Ui.Answer())
