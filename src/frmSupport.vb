@@ -76,15 +76,22 @@ Public Class frmSupport
         End If
     End Sub
     Public Sub OnClientRejected(fromGuid As String)
+        ' The refused target is dropped, so mouse, keys and clipboard no longer go to it.
+        selectedClientGuid = Nothing
         MessageBox.Show($"Cliente {fromGuid} rechazó tu solicitud.", "Conexión Rechazada", MessageBoxButtons.OK, MessageBoxIcon.Warning)
     End Sub
     Public Sub OnReceiveFrame(base64Image As String)
         Dim imgBytes As Byte() = Convert.FromBase64String(base64Image)
-        Using ms As New MemoryStream(imgBytes)
-            Dim img As Image = Image.FromStream(ms)
+        ' A decoded image reads its stream for as long as it lives, so a copy is shown.
+        Using ms As New MemoryStream(imgBytes), frame As Image = Image.FromStream(ms)
+            Dim img As Image = New Bitmap(frame)
             If picScreen.InvokeRequired Then
-                picScreen.Invoke(Sub() picScreen.Image = img)
+                picScreen.Invoke(Sub()
+                                     If picScreen.Image IsNot Nothing Then picScreen.Image.Dispose()
+                                     picScreen.Image = img
+                                 End Sub)
             Else
+                If picScreen.Image IsNot Nothing Then picScreen.Image.Dispose()
                 picScreen.Image = img
             End If
         End Using
@@ -114,10 +121,11 @@ Public Class frmSupport
     Public Sub OnReceiveBinaryFrame(frameBytes As Byte())
         SyncLock frameLock
             latestFrameBytes = frameBytes
+            ' Tested and set inside the lock, where the worker clears it as it leaves, so a frame
+            ' stored after that starts a new worker.
+            If frameProcessing Then Exit Sub
+            frameProcessing = True
         End SyncLock
-
-        If frameProcessing Then Exit Sub
-        frameProcessing = True
 
         Task.Run(Sub()
                      While True
@@ -126,6 +134,7 @@ Public Class frmSupport
                              ' The frame is taken and cleared inside the lock, so a frame stored
                              ' meanwhile is never lost or drawn twice.
                              If latestFrameBytes Is Nothing Then
+                                 frameProcessing = False
                                  Exit While
                              Else
                                  currentFrame = latestFrameBytes
@@ -134,8 +143,8 @@ Public Class frmSupport
                          End SyncLock
 
                          Try
-                             Using ms As New MemoryStream(currentFrame)
-                                 Dim img = Image.FromStream(ms)
+                             Using ms As New MemoryStream(currentFrame), frame = Image.FromStream(ms)
+                                 Dim img As Image = New Bitmap(frame)
                                  If picScreen.InvokeRequired Then
                                      picScreen.Invoke(Sub()
                                                           If picScreen.Image IsNot Nothing Then
@@ -159,7 +168,6 @@ Public Class frmSupport
                          ' The 30 ms pause caps redraws at about 33 per second.
                          Thread.Sleep(30)
                      End While
-                     frameProcessing = False
                  End Sub)
     End Sub
 
@@ -314,8 +322,7 @@ Public Class frmSupport
             Signal.SendJson(New With {
             .type = "clipboard_data", .toGuid = selectedClientGuid, .fromGuid = myGuid, .format = "text", .data = txt})
         ElseIf dataObj.GetDataPresent(DataFormats.Bitmap) Then
-            Dim img As Image = Clipboard.GetImage()
-            Using ms As New MemoryStream()
+            Using img As Image = Clipboard.GetImage(), ms As New MemoryStream()
                 img.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
                 Dim b64 As String = System.Convert.ToBase64String(ms.ToArray())
                 Signal.SendJson(New With {
@@ -325,13 +332,21 @@ Public Class frmSupport
             Dim files As String() = CType(dataObj.GetData(DataFormats.FileDrop), String())
             Dim listFiles As New List(Of Object)()
             For Each f As String In files
-                Dim fileBytes As Byte() = File.ReadAllBytes(f)
+                Dim fileBytes As Byte()
+                Try
+                    fileBytes = File.ReadAllBytes(f)
+                Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
+                    ' A folder or a file that can't be read is left out.
+                    Continue For
+                End Try
                 Dim fileName As String = Path.GetFileName(f)
                 ' Only the bare file name is sent, with the whole file base64-encoded in memory.
                 listFiles.Add(New With {.fileName = fileName, .content = System.Convert.ToBase64String(fileBytes)})
             Next
-            Signal.SendJson(New With {
-            .type = "clipboard_data", .toGuid = selectedClientGuid, .fromGuid = myGuid, .format = "files", .data = listFiles})
+            If listFiles.Count > 0 Then
+                Signal.SendJson(New With {
+                .type = "clipboard_data", .toGuid = selectedClientGuid, .fromGuid = myGuid, .format = "files", .data = listFiles})
+            End If
         End If
     End Sub
 

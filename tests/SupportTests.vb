@@ -55,6 +55,8 @@ Public Class SupportTests
         client.Expect("support_request")
         client.Send(New With {.type = "support_response", .fromGuid = client.Id, .toGuid = myId, .accepted = False})
         Assert.Equal("Conexión Rechazada", Answer())
+        Raise(form.picScreen, "OnKeyDown", New KeyEventArgs(Keys.A))
+        Assert.Null(client.Receive(1000))
         Run(AddressOf form.Close)
     End Sub
 
@@ -65,6 +67,11 @@ Public Class SupportTests
         client.Send(New With {.type = "screen_frame", .fromGuid = client.Id, .toGuid = myId, .data = Convert.ToBase64String(Png(40, 30))})
         WaitFor(Function() form.picScreen.Image IsNot Nothing AndAlso form.picScreen.Image.Width = 40)
         client.Expect("ack_frame")
+        Dim first = Run(Function() form.picScreen.Image)
+        client.Send(New With {.type = "screen_frame", .fromGuid = client.Id, .toGuid = myId, .data = Convert.ToBase64String(Png(41, 30))})
+        WaitFor(Function() form.picScreen.Image.Width = 41)
+        ' The frame that was replaced is released.
+        Assert.Throws(Of ArgumentException)(Function() first.Width)
 
         Run(Sub()
                 For width = 11 To 13
@@ -108,6 +115,13 @@ Public Class SupportTests
                 ClipboardMonitor.RaiseClipboardChanged()
             End Sub)
         Assert.Equal("desde soporte", client.Expect("clipboard_data").Value(Of String)("data"))
+        Dim note = Path.Combine(Path.GetTempPath(), "nota.txt")
+        File.WriteAllText(note, "hola")
+        Run(Sub()
+                Clipboard.SetData(DataFormats.FileDrop, New String() {Path.GetTempPath(), note})
+                ClipboardMonitor.RaiseClipboardChanged()
+            End Sub)
+        Assert.Equal("nota.txt", client.Expect("clipboard_data")("data").Single().Value(Of String)("fileName"))
 
         client.Send(New With {.type = "clipboard_data", .fromGuid = client.Id, .toGuid = myId, .format = "text", .data = "desde el cliente"})
         WaitFor(Function() Clipboard.GetText() = "desde el cliente")
