@@ -215,7 +215,7 @@ Public Class frmClient
         cts = New Threading.CancellationTokenSource()
 
         'Enviamos al server el comando
-        If Not String.IsNullOrEmpty(supporterGuid) Then
+        If wasConnected Then
             Signal.SendJson(New With {
                 .type = "disconnect",
                 .fromGuid = myGuid,
