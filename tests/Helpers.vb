@@ -184,6 +184,16 @@ Public Module Ui
         Return form
     End Function
 
+    ''' <summary>Copies a folder and the file nota.txt ("hola") as a local clipboard change.</summary>
+    Public Sub CopyFolderAndNote()
+        Dim note = Path.Combine(Path.GetTempPath(), "nota.txt")
+        File.WriteAllText(note, "hola")
+        Run(Sub()
+                Clipboard.SetData(DataFormats.FileDrop, New String() {Path.GetTempPath(), note})
+                ClipboardMonitor.RaiseClipboardChanged()
+            End Sub)
+    End Sub
+
     Public Function Png(width As Integer, height As Integer) As Byte()
         Using picture As New Bitmap(width, height), stream As New MemoryStream()
             picture.Save(stream, Imaging.ImageFormat.Png)

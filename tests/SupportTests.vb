@@ -115,12 +115,7 @@ Public Class SupportTests
                 ClipboardMonitor.RaiseClipboardChanged()
             End Sub)
         Assert.Equal("desde soporte", client.Expect("clipboard_data").Value(Of String)("data"))
-        Dim note = Path.Combine(Path.GetTempPath(), "nota.txt")
-        File.WriteAllText(note, "hola")
-        Run(Sub()
-                Clipboard.SetData(DataFormats.FileDrop, New String() {Path.GetTempPath(), note})
-                ClipboardMonitor.RaiseClipboardChanged()
-            End Sub)
+        CopyFolderAndNote()
         Assert.Equal("nota.txt", client.Expect("clipboard_data")("data").Single().Value(Of String)("fileName"))
 
         client.Send(New With {.type = "clipboard_data", .fromGuid = client.Id, .toGuid = myId, .format = "text", .data = "desde el cliente"})
