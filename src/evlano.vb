@@ -9,7 +9,7 @@ Public Module Program
     Public Sub Main()
         ' Sets TLS 1.1 and 1.2 before any request, replacing the default protocol set for the
         ' whole process.
-        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
         Dim clientID = ClienteID.GetClientGUID()

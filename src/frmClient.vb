@@ -11,8 +11,8 @@ Public Class frmClient
     Private supporterGuid As String
     Private isTransmitting As Boolean = False
 
-    Private cts As New Threading.CancellationTokenSource()
-    Private ackEvent As New Threading.AutoResetEvent(False)
+    Private cts As New CancellationTokenSource()
+    Private ackEvent As New AutoResetEvent(False)
 
     'Llamado cuando se recibe un Frame ACK
     Public Sub OnAckFrameReceived()
@@ -127,7 +127,7 @@ Public Class frmClient
         ElseIf dataObj.GetDataPresent(DataFormats.Bitmap) Then
             ' Enviar imagen
             Using img As Image = Clipboard.GetImage(), ms As New MemoryStream()
-                img.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
+                img.Save(ms, ImageFormat.Png)
                 Dim b64 = Convert.ToBase64String(ms.ToArray())
                 Signal.SendJson(New With {
                     .type = "clipboard_data",
@@ -212,7 +212,7 @@ Public Class frmClient
         isTransmitting = False
         cts.Cancel()
         'Un token nuevo para la próxima sesión
-        cts = New Threading.CancellationTokenSource()
+        cts = New CancellationTokenSource()
 
         'Enviamos al server el comando
         If wasConnected Then

@@ -198,20 +198,20 @@ Public Class frmSupport
             Case "text"
                 Clipboard.SetText(CStr(data))
             Case "image"
-                Dim b As Byte() = System.Convert.FromBase64String(CStr(data))
+                Dim b As Byte() = Convert.FromBase64String(CStr(data))
                 Using ms As New MemoryStream(b)
                     Dim img As Image = Image.FromStream(ms)
                     Clipboard.SetImage(img)
                 End Using
             Case "files"
 
-                Dim joData As Newtonsoft.Json.Linq.JArray = CType(data, Newtonsoft.Json.Linq.JArray)
+                Dim joData As JArray = CType(data, JArray)
                 Using dlg As New FolderBrowserDialog()
                     If dlg.ShowDialog() <> DialogResult.OK Then Return
-                    For Each fo As Newtonsoft.Json.Linq.JToken In joData
+                    For Each fo As JToken In joData
                         Dim fName As String = fo("fileName")
                         Dim fContent As String = fo("content")
-                        Dim fileData As Byte() = System.Convert.FromBase64String(fContent)
+                        Dim fileData As Byte() = Convert.FromBase64String(fContent)
                         Dim targetPath As String = ResolveInsideFolder(dlg.SelectedPath, fName)
                         If targetPath Is Nothing Then Continue For
                         File.WriteAllBytes(targetPath, fileData)
@@ -258,21 +258,21 @@ Public Class frmSupport
                 Case "text"
                     Clipboard.SetText(CStr(data))
                 Case "image"
-                    Dim b As Byte() = System.Convert.FromBase64String(CStr(data))
+                    Dim b As Byte() = Convert.FromBase64String(CStr(data))
                     Using ms As New MemoryStream(b)
                         Dim img As Image = Image.FromStream(ms)
                         Clipboard.SetImage(img)
                     End Using
                 Case "files"
 
-                    Dim joData As Newtonsoft.Json.Linq.JArray = CType(data, Newtonsoft.Json.Linq.JArray)
+                    Dim joData As JArray = CType(data, JArray)
                     Using dlg As New FolderBrowserDialog()
                         ' Cancelling the dialog drops the whole batch of files.
                         If dlg.ShowDialog() <> DialogResult.OK Then Return
-                        For Each fo As Newtonsoft.Json.Linq.JToken In joData
+                        For Each fo As JToken In joData
                             Dim fName As String = fo("fileName")
                             Dim fContent As String = fo("content")
-                            Dim fileData As Byte() = System.Convert.FromBase64String(fContent)
+                            Dim fileData As Byte() = Convert.FromBase64String(fContent)
                             Dim targetPath As String = ResolveInsideFolder(dlg.SelectedPath, fName)
                             ' Names that escape the chosen folder are skipped, and the rest are
                             ' still written. Existing files with the same name are overwritten.
@@ -324,7 +324,7 @@ Public Class frmSupport
         ElseIf dataObj.GetDataPresent(DataFormats.Bitmap) Then
             Using img As Image = Clipboard.GetImage(), ms As New MemoryStream()
                 img.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
-                Dim b64 As String = System.Convert.ToBase64String(ms.ToArray())
+                Dim b64 As String = Convert.ToBase64String(ms.ToArray())
                 Signal.SendJson(New With {
                 .type = "clipboard_data", .toGuid = selectedClientGuid, .fromGuid = myGuid, .format = "image", .data = b64})
             End Using
@@ -341,7 +341,7 @@ Public Class frmSupport
                 End Try
                 Dim fileName As String = Path.GetFileName(f)
                 ' Only the bare file name is sent, with the whole file base64-encoded in memory.
-                listFiles.Add(New With {.fileName = fileName, .content = System.Convert.ToBase64String(fileBytes)})
+                listFiles.Add(New With {.fileName = fileName, .content = Convert.ToBase64String(fileBytes)})
             Next
             If listFiles.Count > 0 Then
                 Signal.SendJson(New With {
