@@ -205,12 +205,12 @@ Public Class frmSupport
                 End Using
             Case "files"
 
-                Dim joData As JArray = CType(data, JArray)
+                Dim fileItems As JArray = CType(data, JArray)
                 Using dlg As New FolderBrowserDialog()
                     If dlg.ShowDialog() <> DialogResult.OK Then Return
-                    For Each fo As JToken In joData
-                        Dim fName As String = fo("fileName")
-                        Dim fContent As String = fo("content")
+                    For Each fileItem As JToken In fileItems
+                        Dim fName As String = fileItem("fileName")
+                        Dim fContent As String = fileItem("content")
                         Dim fileData As Byte() = Convert.FromBase64String(fContent)
                         Dim targetPath As String = ResolveInsideFolder(dlg.SelectedPath, fName)
                         If targetPath Is Nothing Then Continue For
@@ -265,13 +265,13 @@ Public Class frmSupport
                     End Using
                 Case "files"
 
-                    Dim joData As JArray = CType(data, JArray)
+                    Dim fileItems As JArray = CType(data, JArray)
                     Using dlg As New FolderBrowserDialog()
                         ' Cancelling the dialog drops the whole batch of files.
                         If dlg.ShowDialog() <> DialogResult.OK Then Return
-                        For Each fo As JToken In joData
-                            Dim fName As String = fo("fileName")
-                            Dim fContent As String = fo("content")
+                        For Each fileItem As JToken In fileItems
+                            Dim fName As String = fileItem("fileName")
+                            Dim fContent As String = fileItem("content")
                             Dim fileData As Byte() = Convert.FromBase64String(fContent)
                             Dim targetPath As String = ResolveInsideFolder(dlg.SelectedPath, fName)
                             ' Names that escape the chosen folder are skipped, and the rest are
